@@ -291,7 +291,7 @@ namespace ValmeNix
             // The document item pointers sit directly after the fixed header, so the array address
             // is the header address plus the marshalled header size. Reading the pointers at any
             // other offset would hand garbage to PtrToStructure below.
-            IntPtr aDocItemArrayPtr = new IntPtr((int) ppDocsParam + Marshal.SizeOf(aExecActionParmStruct));
+            IntPtr aDocItemArrayPtr = new IntPtr((long) ppDocsParam + Marshal.SizeOf(aExecActionParmStruct));
             if (aExecActionParmStruct.iDocumentCount > 0)
             {
                 IntPtr[] aDocItemIdPtr = new IntPtr[aExecActionParmStruct.iDocumentCount];
