@@ -71,7 +71,8 @@ Public Class FileCatalog
         Dim Persisted As ResourceCatalog = Nothing
         ResourceCatalog.Open(CatalogStorageType.Binary, FilePath, Persisted)
         If _ResourceCatalog Is Nothing OrElse Persisted.LastMessage <> "Pass" Then Return False
-        Return Persisted.CompareTo(_ResourceCatalog, True) = "Pass" AndAlso Persisted.Status = FileStatusType.Same
+        Persisted.CompareTo(_ResourceCatalog, True)
+        Return Persisted.Status = FileStatusType.Same
     End Function
 
     ''' <summary>

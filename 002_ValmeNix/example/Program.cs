@@ -55,8 +55,10 @@ namespace ValmeNix.Example
         {
             iProjectId = PWWrapper.GetProjectIdFromNamePath(sPath);
             iDocumentId = 0;
-            if (iProjectId == 0 && PWWrapper.aaApi_SelectDocumentsByNameProp(
-                    iProjectId = PWWrapper.GetProjectIdFromNamePath(Path.GetDirectoryName(sPath)), Path.GetFileName(sPath), null, null, null) > 0)
+            if (iProjectId > 0)
+                return;
+            iProjectId = PWWrapper.GetProjectIdFromNamePath(Path.GetDirectoryName(sPath));
+            if (PWWrapper.aaApi_SelectDocumentsByNameProp(iProjectId, Path.GetFileName(sPath), null, null, null) > 0)
                 iDocumentId = PWWrapper.aaApi_GetDocumentId(0);
         }
 

@@ -37,7 +37,8 @@ namespace ValmeNix.Tests
         private void AddList(string sListPath, params string[] documents)
         {
             File.Delete(Path.Combine(PWWrapper.GetWorkingDirectory(), "ResourceList.xml"));
-            ValmeNix.DocCmdResourceListAdd((uint) documents.Length, documents.Select(d => Ids(d)[0]).ToArray(), documents.Select(d => Ids(d)[1]).ToArray());
+            int[][] ids = documents.Select(Ids).ToArray();
+            ValmeNix.DocCmdResourceListAdd((uint) documents.Length, ids.Select(i => i[0]).ToArray(), ids.Select(i => i[1]).ToArray());
             File.Copy(Path.Combine(PWWrapper.GetWorkingDirectory(), "ResourceList.xml"), Path.Combine(m_sRoot, sListPath));
         }
 
@@ -45,7 +46,8 @@ namespace ValmeNix.Tests
         private static string Open(string sDocument)
         {
             File.Delete(s_sStartupLog);
-            string sLog = Log(() => Program.StartApplication(Ids(sDocument)[0], Ids(sDocument)[1]));
+            int[] ids = Ids(sDocument);
+            string sLog = Log(() => Program.StartApplication(ids[0], ids[1]));
             return sLog + (File.Exists(s_sStartupLog) ? File.ReadAllText(s_sStartupLog) : "");
         }
 

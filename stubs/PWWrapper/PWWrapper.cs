@@ -153,9 +153,10 @@ public static class PWWrapper
     /// <summary>The nearest folder, from this one up, that holds a ".project" file; 0 when none.</summary>
     public static int GetRichProjectId(int iProjectId)
     {
-        for (string sFolder = ProjectFolder(iProjectId); sFolder != null && ProjectId(sFolder) > 0; sFolder = Path.GetDirectoryName(sFolder))
+        string[] projects = Projects();
+        for (string sFolder = ProjectFolder(iProjectId); sFolder != null && projects.Contains(sFolder); sFolder = Path.GetDirectoryName(sFolder))
             if (File.Exists(Path.Combine(sFolder, ".project")))
-                return ProjectId(sFolder);
+                return Array.IndexOf(projects, sFolder) + 1;
         return 0;
     }
 
@@ -242,9 +243,10 @@ public static class PWWrapper
         string sFile = DocumentFile(iProjectId, iDocumentId);
         if (sFile == null)
             return null;
-        Directory.CreateDirectory(Path.GetDirectoryName(WorkingFile(sFile)));
-        File.Copy(sFile, WorkingFile(sFile), true);
-        return WorkingFile(sFile);
+        string sLocalFile = WorkingFile(sFile);
+        Directory.CreateDirectory(Path.GetDirectoryName(sLocalFile));
+        File.Copy(sFile, sLocalFile, true);
+        return sLocalFile;
     }
 
     /// <summary>Deletes the document's copy in the working folder.</summary>
