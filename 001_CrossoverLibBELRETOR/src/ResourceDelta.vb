@@ -203,7 +203,10 @@ Public Class ResourceDelta
                 Else
                     'Build source catalog
                     Result = SourceCatalog.Build(RL, MirrorExceptions, Messages)
-                    SourceCatalog.SaveAs(_SrcCatalogFullPath)
+                    If Result = "Pass" Then
+                        Dim SaveResult As String = SourceCatalog.SaveAs(_SrcCatalogFullPath)
+                        If SaveResult <> "Pass" Then Results.AddMessage("Warn: Source Catalog could not be saved - " & Mid(SaveResult, 7))
+                    End If
                 End If
             End If
 

@@ -247,9 +247,7 @@ Public Class FileRecord
             Return FileCompResultType.DestSizeLarger
         ElseIf Me.FileDateUTC > Other.FileDateUTC Then
             Me.Status = FileStatusType.Different
-            ' A newer date returns NotComparable, which has the same value (-1) as
-            ' DestDateEarlier.
-            Return FileCompResultType.NotComparable
+            Return FileCompResultType.DestDateEarlier
         ElseIf FileLengthBytes > Other.FileLengthBytes Then
             Me.Status = FileStatusType.Different
             Return FileCompResultType.DestSizeSmaller
@@ -304,12 +302,11 @@ Public Class FileRecord
         If InStr(_fi.Name, "!~", CompareMethod.Text) > 0 Then
             If InStr(_fi.Name, "!~Delete", CompareMethod.Text) > 0 Then
                 ' Renames the record in place, so DestFullPath and FileName never show the tag.
-                ' The tag is found with text (case-insensitive) comparison, but Replace matches
-                ' case exactly.
-                _fi.Name = Trim(_fi.Name.Replace("!~Delete", ""))
+                ' The tag is found and replaced with text (case-insensitive) comparison.
+                _fi.Name = Trim(Replace(_fi.Name, "!~Delete", "", Compare:=CompareMethod.Text))
                 blnValue = True
             ElseIf InStr(_fi.Name, "!~Del", CompareMethod.Text) > 0 Then
-                _fi.Name = Trim(_fi.Name.Replace("!~Del", ""))
+                _fi.Name = Trim(Replace(_fi.Name, "!~Del", "", Compare:=CompareMethod.Text))
                 blnValue = True
             End If
         End If
@@ -376,12 +373,8 @@ Public Enum CatalogType
     Resource = 3
 End Enum
 
-''' <summary>
-''' Several names share one value (NotComparable and DestDateEarlier are both -1). Comparing results
-''' by value cannot tell those apart.
-''' </summary>
 Public Enum FileCompResultType
-    NotComparable = -1
+    NotComparable = -99
     Identical = 0
     DestDateEarlier = -1
     DestSizeSmaller = -2

@@ -53,6 +53,7 @@ Public Class ResourceDeltaTests
         Assert.Equal(FileCompResultType.SourceNotInitialized, Make("s\", "d\", Old, 10, False, FileStatusType.Unknown).CompareTo(Record, True))
         Assert.Equal(FileCompResultType.DestNotInitialized, Record.CompareTo(Make("s\", "d\", Old, 10, False, FileStatusType.Unknown), True))
         Assert.Equal(FileCompResultType.NotComparable, Record.CompareTo(Make("s\", "d\", Old, 10, True, FileStatusType.Initialized), True))
+        Assert.NotEqual(FileCompResultType.DestDateEarlier, Record.CompareTo(Make("s\", "d\", Old, 10, True, FileStatusType.Initialized), True))
         Dim Folder As FileRecord = Make("s\", "d\", Old, 0, True, FileStatusType.Initialized)
         Assert.Equal(FileCompResultType.DestDifferentPath, Folder.CompareTo(Make("s\", "e\", Old, 0, True, FileStatusType.Initialized), True))
         Assert.Equal(FileCompResultType.Identical, Folder.CompareTo(Make("t\", "D\", Old, 0, True, FileStatusType.Initialized), True))
@@ -70,7 +71,7 @@ Public Class ResourceDeltaTests
 
     <Fact>
     Public Sub DeleteDirectiveTagsAreStrippedAndMarkTheRecordExtra()
-        For Each Name As String In {"old.txt !~Delete", "old.txt !~Del"}
+        For Each Name As String In {"old.txt !~Delete", "old.txt !~Del", "old.txt !~delete"}
             Dim Record As New FileRecord(Name, Root & "/", Root & "/dest/", False, False)
             Assert.True(Record.IsDeleteDirective)
             Assert.Equal(Root & "/dest/old.txt", Record.DestFullPath)
