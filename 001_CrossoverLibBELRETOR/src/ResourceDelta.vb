@@ -256,9 +256,6 @@ Public Class ResourceDelta
 
         'Software can only extract SevenZip (PowerArchiver format) if a valid 7z.dll file exists
         'This file could be in the system %Path%, application path or Program Files\PowerArcheriver\7za.dll (PowerArchiver 15)
-        Dim CodeBase As String = System.Reflection.Assembly.GetExecutingAssembly().CodeBase
-        Dim UriBase As UriBuilder = New UriBuilder(CodeBase)
-        Dim ExecutionPath As String = IO.Path.GetDirectoryName(Uri.UnescapeDataString(UriBase.Path))
 
         ' Locations are checked in order (startup folder, standard install, PowerArchiver
         ' install), and the first file found wins.
