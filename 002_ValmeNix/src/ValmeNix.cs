@@ -298,14 +298,12 @@ namespace ValmeNix
                 // Each element is a pointer to an AaDocItem, not the item itself. That is why only
                 // pointers are copied here and each one is dereferenced separately.
                 Marshal.Copy(aDocItemArrayPtr, aDocItemIdPtr, 0, aDocItemIdPtr.Length);
-                int iProjId = 0;
-                int iDocId = 0;
 
                 // Get the first document.
                 AaDocItem aDocItem =
                     (AaDocItem) Marshal.PtrToStructure(aDocItemIdPtr[0], typeof(AaDocItem));
-                iProjId = aDocItem.lProjectId;
-                iDocId = aDocItem.lDocumentId;
+                int iProjId = aDocItem.lProjectId;
+                int iDocId = aDocItem.lDocumentId;
 
                 BPSUtilities.WriteLog(string.Format("Current PWDocument: {0}",
                     PWWrapper.GetDocumentNamePath(iProjId, iDocId)));
@@ -330,12 +328,10 @@ namespace ValmeNix
                         {
                             BPSUtilities.WriteLog("Found '" + PWWrapper.GetDocumentNamePath(iSearchProjId,
                                 PWWrapper.aaApi_GetDocumentId(0)) + "'");
-                            // ShowProjectInstructions' result is not used. Finding the document
-                            // ends the search whether or not it could be shown.
-                            if (PWResourceListBELRETOR.ShowProjectInstructions(iSearchProjId,
-                                PWWrapper.aaApi_GetDocumentId(0)))
-                            {
-                            }
+                            // Finding the document ends the search whether or not it could be
+                            // shown.
+                            PWResourceListBELRETOR.ShowProjectInstructions(iSearchProjId,
+                                PWWrapper.aaApi_GetDocumentId(0));
 
                             bSearchProj = false;
                         }
@@ -422,8 +418,7 @@ namespace ValmeNix
                             if (1 == PWWrapper.aaApi_SelectApplication(lAppId))
                             {
                                 // Use the application name as the default RL document.
-                                string sAppName = string.Empty;
-                                sAppName = PWWrapper.aaApi_GetApplicationStringProperty(
+                                string sAppName = PWWrapper.aaApi_GetApplicationStringProperty(
                                     PWWrapper.ApplicationProperty.Name, 0);
                                 if (!String.IsNullOrEmpty(sAppName))
                                 {
